@@ -29,6 +29,8 @@ Public Class USBReader
 
     Public Sub New()
         Startup()
+        ' Creates the window on this thread, whose message loop gets the notices, not on a timer thread.
+        Dim windowHandle As IntPtr = frmUSBX.Handle
         AddHandler tmrFindHid.Elapsed, AddressOf tmrFindHid_Tick
         AddHandler System.Windows.Forms.Application.ApplicationExit, AddressOf OnApplicationExit
         ' Runs the first search at once instead of waiting one second for the first Elapsed event.
@@ -190,9 +192,9 @@ Public Class USBReader
     ' IDisposable
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
-            ' The device handles are not closed here. Shutdown releases them when the application
-            ' exits.
             If disposing Then
+                ' Releases the device and the exit handler also when the application never exits.
+                OnApplicationExit(Nothing, Nothing)
                 frmUSBX.Dispose()
                 tmrFindHid.Dispose()
                 tmrUSB.Dispose()

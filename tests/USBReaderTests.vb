@@ -28,6 +28,7 @@ Public Class USBReaderTests
             Threading.Thread.Sleep(2500)
             Assert.NotNull(Field(reader, "writeHandle"))
             Assert.False(Field(reader, "tmrFindHid").Enabled)
+            Assert.False(Field(reader, "frmUSBX").InvokeRequired)
         End Using
     End Sub
 
