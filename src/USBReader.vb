@@ -41,7 +41,7 @@ Public Class USBReader
         Try
             hidUSBCSN = New modHid
         Catch ex As Exception
-            MsgBox((System.Reflection.MethodBase.GetCurrentMethod().Name & ex.Message))
+            MsgBox(System.Reflection.MethodBase.GetCurrentMethod().Name & ex.Message)
         End Try
     End Sub
 
@@ -49,7 +49,7 @@ Public Class USBReader
         Try
             Shutdown()
         Catch ex As Exception
-            MsgBox((System.Reflection.MethodBase.GetCurrentMethod().Name & ex.Message))
+            MsgBox(System.Reflection.MethodBase.GetCurrentMethod().Name & ex.Message)
         End Try
         ' Removing the Elapsed handler after Shutdown keeps a later tick from reopening the
         ' handles that were just released.
@@ -72,7 +72,7 @@ Public Class USBReader
             End If
             MyDeviceManagement.StopReceivingDeviceNotifications(deviceNotificationHandle)
         Catch ex As Exception
-            MsgBox((System.Reflection.MethodBase.GetCurrentMethod().Name & ex.Message))
+            MsgBox(System.Reflection.MethodBase.GetCurrentMethod().Name & ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -84,7 +84,7 @@ Public Class USBReader
         For i As Integer = 1 To intSize
             sum += arrByte(i)
         Next
-        Return CType((sum And &HFFS), Byte)
+        Return CByte(sum And &HFF)
     End Function
     Private Function FindTheHid() As Boolean
         Dim deviceInfoData As Boolean
@@ -158,7 +158,7 @@ Public Class USBReader
                         ' queue is not flushed.
                         exclusiveAccess = True
                     Else
-                        writeHandle = SafeNativeMethods.CreateFile(myDevicePathName, CUInt(GENERIC_WRITE), CUInt(FILE_SHARE_READ Or FILE_SHARE_WRITE), IntPtr.Zero, CUInt(OPEN_EXISTING), CUInt(0), CUInt(0))
+                        writeHandle = SafeNativeMethods.CreateFile(myDevicePathName, GENERIC_WRITE, FILE_SHARE_READ Or FILE_SHARE_WRITE, IntPtr.Zero, OPEN_EXISTING, 0, 0)
                         ' Discards input reports already queued, so later reads start with new
                         ' data.
                         hidUSBCSN.FlushQueue(readHandle)
@@ -169,7 +169,7 @@ Public Class USBReader
             End If
 
         Catch ex As Exception
-            MsgBox((System.Reflection.MethodBase.GetCurrentMethod().Name & ex.Message))
+            MsgBox(System.Reflection.MethodBase.GetCurrentMethod().Name & ex.Message)
         End Try
         Return myDeviceDetected
     End Function
@@ -181,7 +181,7 @@ Public Class USBReader
             ' only when the device was not found.
             tmrFindHid.Enabled = Not FindTheHid()
         Catch ex As Exception
-            MsgBox((System.Reflection.MethodBase.GetCurrentMethod().Name & ex.Message))
+            MsgBox(System.Reflection.MethodBase.GetCurrentMethod().Name & ex.Message)
         End Try
     End Sub
 
