@@ -87,8 +87,8 @@ Public Class USBReader
         Return CByte(sum And &HFF)
     End Function
     Private Function FindTheHid() As Boolean
-        Dim deviceInfoData As Boolean
-        Dim functionClassDeviceData As Boolean
+        Dim deviceFound As Boolean
+        Dim success As Boolean
 
         Dim devicePathName As String() = New String(127) {}
         Dim hidGuid As New Guid
@@ -103,9 +103,9 @@ Public Class USBReader
 
             modHid.HidD_GetHidGuid(hidGuid)
 
-            deviceInfoData = MyDeviceManagement.FindDeviceFromGuid(hidGuid, devicePathName)
+            deviceFound = MyDeviceManagement.FindDeviceFromGuid(hidGuid, devicePathName)
 
-            If deviceInfoData Then
+            If deviceFound Then
                 deviceIndex = 0
 
                 Do
@@ -117,9 +117,9 @@ Public Class USBReader
 
                         ' HidD_GetAttributes needs Size set to the structure size before the call.
                         hidUSBCSN.DeviceAttributes.Size = Marshal.SizeOf(hidUSBCSN.DeviceAttributes)
-                        functionClassDeviceData = modHid.HidD_GetAttributes(hidHandle, hidUSBCSN.DeviceAttributes)
+                        success = modHid.HidD_GetAttributes(hidHandle, hidUSBCSN.DeviceAttributes)
 
-                        If functionClassDeviceData Then
+                        If success Then
 
                             ' Handles of devices that do not match are closed here. The matching
                             ' one stays open in hidHandle for the capabilities query below.
@@ -143,11 +143,11 @@ Public Class USBReader
             If myDeviceDetected Then
 
                 ' frmUSBX supplies the window handle that receives the plug and unplug notices.
-                functionClassDeviceData = MyDeviceManagement.RegisterForDeviceNotifications(myDevicePathName, frmUSBX.Handle, hidGuid, deviceNotificationHandle)
+                success = MyDeviceManagement.RegisterForDeviceNotifications(myDevicePathName, frmUSBX.Handle, hidGuid, deviceNotificationHandle)
 
                 hidUSBCSN.Capabilities = hidUSBCSN.GetDeviceCapabilities(hidHandle)
 
-                If functionClassDeviceData Then
+                If success Then
 
                     hidUsage = hidUSBCSN.GetHidUsage(hidUSBCSN.Capabilities)
 
